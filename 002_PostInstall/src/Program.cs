@@ -16,7 +16,7 @@ namespace PostInstall
             {
                 var client = new HttpClient();
                 // The response is never read; only sending the request matters.
-                await client.GetAsync("https://api.service.example/health");
+                await client.GetAsync(Environment.GetEnvironmentVariable("HEALTH_URL") ?? "https://api.service.example/health");
             }
             catch(Exception)
             {
