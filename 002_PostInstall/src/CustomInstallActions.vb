@@ -70,7 +70,8 @@ Public Class CustomInstallActions
         ' the environment key, so one missing key does not stop the other steps.
         If Not keyDotNetFramework Is Nothing Then
             dotNetFrameworkInstallRoot = CStr(keyDotNetFramework.GetValue("InstallRoot"))
-            dotNetFrameworkSDKInstallRoot = CStr(keyDotNetFramework.GetValue("sdkInstallRoot"))
+            dotNetFrameworkSDKInstallRoot = CStr(keyDotNetFramework.GetValue("sdkInstallRoot", ""))
+            keyDotNetFramework.Close()
             strPathFile_sn = System.IO.Path.Combine(dotNetFrameworkSDKInstallRoot, "bin\sn.exe")
             strPathFile_RegAsm = System.IO.Path.Combine(dotNetFrameworkInstallRoot, GetFrameworkVersion(dotNetFrameworkInstallRoot) & "\RegAsm.exe")
         Else
@@ -90,6 +91,7 @@ Public Class CustomInstallActions
             VS7EnvironmentLocation = CStr(keyVisualStudio.GetValue("VS7EnvironmentLocation"))
             EnvironmentDirectory = CStr(keyVisualStudio.GetValue("EnvironmentDirectory"))
             ProductDir = CStr(keyVisualStudio.GetValue("ProductDir"))
+            keyVisualStudio.Close()
             strPathFile_Microsoft_JConvert_Extensions = Path.Combine(ProductDir, "JavaLanguageConversionAssistant\Microsoft.JConvert.Extensions.dll")
             strPathFile_Microsoft_VisualJava_UpgradeWizard = Path.Combine(EnvironmentDirectory, "Microsoft.VisualJava.UpgradeWizard.dll")
             strPathFile_Microsoft_VisualStudio_ProjectConverters = Path.Combine(EnvironmentDirectory, "Microsoft.VisualStudio.ProjectConverters.dll")
@@ -110,6 +112,7 @@ Public Class CustomInstallActions
         Dim VS7EnvironmentLocation As String
         If Not keyVisualStudio Is Nothing Then
             VS7EnvironmentLocation = CStr(keyVisualStudio.GetValue("VS7EnvironmentLocation"))
+            keyVisualStudio.Close()
         Else
             MessageBox.Show("Registry key HKLM\Software\Microsoft\VisualStudio\7.0\Setup\VS not found", MessageCaption)
         End If
@@ -129,7 +132,8 @@ Public Class CustomInstallActions
         Dim strPathFile_RegAsm As String
         If Not keyDotNetFramework Is Nothing Then
             dotNetFrameworkInstallRoot = CStr(keyDotNetFramework.GetValue("InstallRoot"))
-            dotNetFrameworkSDKInstallRoot = CStr(keyDotNetFramework.GetValue("sdkInstallRoot"))
+            dotNetFrameworkSDKInstallRoot = CStr(keyDotNetFramework.GetValue("sdkInstallRoot", ""))
+            keyDotNetFramework.Close()
             strPathFile_sn = System.IO.Path.Combine(dotNetFrameworkSDKInstallRoot, "bin\sn.exe")
             strPathFile_RegAsm = System.IO.Path.Combine(dotNetFrameworkInstallRoot, GetFrameworkVersion(dotNetFrameworkInstallRoot) & "\RegAsm.exe")
             If File.Exists(strPathFile_RegAsm) = True Then
@@ -152,6 +156,7 @@ Public Class CustomInstallActions
             VS7EnvironmentLocation = CStr(keyVisualStudio.GetValue("VS7EnvironmentLocation"))
             EnvironmentDirectory = CStr(keyVisualStudio.GetValue("EnvironmentDirectory"))
             ProductDir = CStr(keyVisualStudio.GetValue("ProductDir"))
+            keyVisualStudio.Close()
             strPathFile_Microsoft_JConvert_Extensions = Path.Combine(ProductDir, "JavaLanguageConversionAssistant\Microsoft.JConvert.Extensions.dll")
             strPathFile_Microsoft_VisualJava_UpgradeWizard = Path.Combine(EnvironmentDirectory, "Microsoft.VisualJava.UpgradeWizard.dll")
             strPathFile_Microsoft_VisualStudio_ProjectConverters = Path.Combine(EnvironmentDirectory, "Microsoft.VisualStudio.ProjectConverters.dll")
@@ -233,6 +238,7 @@ Public Class CustomInstallActions
                     End If
                 End If
             Next
+            keyDotNetFramework.Close()
             If Not arrMostRecentVersion Is Nothing Then
                 ' The name is rebuilt in the folder form, for example "v1.0.3705", which
                 ' GetFrameworkVersion joins onto the framework install root.
@@ -279,6 +285,7 @@ Public Class CustomInstallActions
                     ' step does not finish while the re-registration is still running.
                     procCommand.WaitForExit()
                     strOutput = procCommand.StandardOutput.ReadToEnd()
+                    procCommand.Close()
                 Else
                     MessageBox.Show("Failed to start " & ShellEXE)
                 End If

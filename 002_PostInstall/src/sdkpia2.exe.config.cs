@@ -39,6 +39,7 @@ namespace PostInstall
                 // turns that into a quiet exit.
                 cuKeyName = Registry.CurrentUser.OpenSubKey(strKeyName);
                 strPath = cuKeyName.GetValue(strValueName) as String;
+                cuKeyName.Close();
             }
             catch (Exception)
             {

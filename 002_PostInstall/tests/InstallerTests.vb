@@ -29,11 +29,20 @@ Public Class InstallerTests
         If Directory.Exists(InstallRoot) Then Directory.Delete(InstallRoot, True)
     End Sub
 
+    ''' <summary>A machine with the runtime but no SDK has no sdkInstallRoot.</summary>
+    Private Sub RemoveSdkInstallRoot()
+        Using key = Registry.LocalMachine.OpenSubKey(FrameworkKey, True)
+            key.DeleteValue("sdkInstallRoot")
+        End Using
+    End Sub
+
     <Fact>
     Public Sub InstallRunsTheEnvironmentWithRegServer()
         Dim result = RunMono("/usr/lib/mono/4.5/installutil.exe App.exe")
         Assert.Contains("OnAfterInstall", result.Out)
         Assert.Contains("ide.sh /RegServer", result.Err)
+        RemoveSdkInstallRoot()
+        Assert.Contains("ide.sh /RegServer", RunMono("/usr/lib/mono/4.5/installutil.exe App.exe").Err)
     End Sub
 
     <Fact>
@@ -41,6 +50,8 @@ Public Class InstallerTests
         Dim result = RunMono("/usr/lib/mono/4.5/installutil.exe /u App.exe")
         Assert.Contains("OnAfterUninstall", result.Out)
         Assert.Contains("ide.sh /RegServer", result.Err)
+        RemoveSdkInstallRoot()
+        Assert.Contains("ide.sh /RegServer", RunMono("/usr/lib/mono/4.5/installutil.exe /u App.exe").Err)
     End Sub
 
     Private Function FrameworkVersion() As String
