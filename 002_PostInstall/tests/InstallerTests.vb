@@ -29,29 +29,18 @@ Public Class InstallerTests
         If Directory.Exists(InstallRoot) Then Directory.Delete(InstallRoot, True)
     End Sub
 
-    ''' <summary>A machine with the runtime but no SDK has no sdkInstallRoot.</summary>
-    Private Sub RemoveSdkInstallRoot()
+    <Theory>
+    <InlineData("App.exe", "OnAfterInstall")>
+    <InlineData("/u App.exe", "OnAfterUninstall")>
+    Public Sub InstallAndUninstallRunTheEnvironmentWithRegServer(arguments As String, handler As String)
+        Dim result = RunMono("/usr/lib/mono/4.5/installutil.exe " & arguments)
+        Assert.Contains(handler, result.Out)
+        Assert.Contains("ide.sh /RegServer", result.Err)
+        ' A machine with the runtime but no SDK has no sdkInstallRoot.
         Using key = Registry.LocalMachine.OpenSubKey(FrameworkKey, True)
             key.DeleteValue("sdkInstallRoot")
         End Using
-    End Sub
-
-    <Fact>
-    Public Sub InstallRunsTheEnvironmentWithRegServer()
-        Dim result = RunMono("/usr/lib/mono/4.5/installutil.exe App.exe")
-        Assert.Contains("OnAfterInstall", result.Out)
-        Assert.Contains("ide.sh /RegServer", result.Err)
-        RemoveSdkInstallRoot()
-        Assert.Contains("ide.sh /RegServer", RunMono("/usr/lib/mono/4.5/installutil.exe App.exe").Err)
-    End Sub
-
-    <Fact>
-    Public Sub UninstallRunsTheEnvironmentWithRegServer()
-        Dim result = RunMono("/usr/lib/mono/4.5/installutil.exe /u App.exe")
-        Assert.Contains("OnAfterUninstall", result.Out)
-        Assert.Contains("ide.sh /RegServer", result.Err)
-        RemoveSdkInstallRoot()
-        Assert.Contains("ide.sh /RegServer", RunMono("/usr/lib/mono/4.5/installutil.exe /u App.exe").Err)
+        Assert.Contains("ide.sh /RegServer", RunMono("/usr/lib/mono/4.5/installutil.exe " & arguments).Err)
     End Sub
 
     Private Function FrameworkVersion() As String
