@@ -193,7 +193,6 @@ Public Class CustomInstallActions
     End Function
 
     Private Function GetMostRecentFrameworkVersion()
-        Dim objRegistryKey As RegistryKey = Registry.LocalMachine
         Dim keyDotNetFramework As RegistryKey
         Dim strMostRecentVersion As String = ""
         Dim asVersionDelimiter() As Char = {"v"c, "."c}
@@ -203,7 +202,7 @@ Public Class CustomInstallActions
         Dim arrMostRecentVersion As String()
 
         ' Looks for subkeys named like "v1.0.3705", one for each installed framework release.
-        keyDotNetFramework = objRegistryKey.OpenSubKey("SOFTWARE\\Microsoft\\NET Framework Setup\\Full")
+        keyDotNetFramework = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\Full")
         If Not keyDotNetFramework Is Nothing Then
             asSubKeys = keyDotNetFramework.GetSubKeyNames
             ' Array.Sort orders the names as strings, so "v1.0.10000" would sort before

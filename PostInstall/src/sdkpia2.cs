@@ -77,7 +77,7 @@ namespace PostInstall
             //
             // Open up the installation folder
             //
-            ShellExecute((IntPtr) 0, "open", diThisDirectory.FullName, null, null, SW_SHOWNA);
+            ShellExecute(IntPtr.Zero, "open", diThisDirectory.FullName, null, null, SW_SHOWNA);
         }
     }
 }
